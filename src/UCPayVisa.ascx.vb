@@ -59,11 +59,11 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         Set(ByVal value As Double)
             If DataGrid2.Items.Count > 0 Then   ' 判斷若dataGrid下無item則不執行任何動作，否則Items[0]會記錄錯誤
                 Dim dl1 As DataList
-                dl1 = CType(DataGrid2.Items(0).FindControl("DataList"), DataList) '取得第二層datalist
+                dl1 = CType(DataGrid2.Items(0).FindControl("DataList1"), DataList) '取得第二層datalist
                 If dl1 IsNot Nothing Then
                     If dl1.Items.Count > 0 Then
                         Dim tb As TextBox
-                        tb = CType(DataGrid2.Items(0).FindControl("TBdlAcvMoney"), TextBox)
+                        tb = CType(dl1.Items(0).FindControl("TBdlAcvMoney"), TextBox)
                         If tb IsNot Nothing Then
                             tb.Text = value
                         End If
@@ -185,15 +185,14 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     ' view and shifts the later indexes.
                     For i As Integer = dt.DefaultView.Count - 1 To 0 Step -1
                         j += 1
-                        ' Every imported row gets the key of the first grid row, whichever grid
-                        ' row it matched.
-                        dt.DefaultView(i)("acmYear") = objGrid2DT.DefaultView(0)("acmYear")
-                        dt.DefaultView(i)("acmNo") = objGrid2DT.DefaultView(0)("acmNo")
-                        dt.DefaultView(i)("acvNo") = objGrid2DT.DefaultView(0)("acvNo")
-                        dt.DefaultView(i)("acmNo1") = objGrid2DT.DefaultView(0)("acmNo1")
-                        dt.DefaultView(i)("acvNo1") = objGrid2DT.DefaultView(0)("acvNo1")
-                        dt.DefaultView(i)("acmNo2") = objGrid2DT.DefaultView(0)("acmNo2")
-                        dt.DefaultView(i)("acvNo2") = objGrid2DT.DefaultView(0)("acvNo2")
+                        ' Every imported row gets the key of the grid row it matched.
+                        dt.DefaultView(i)("acmYear") = dr("acmYear")
+                        dt.DefaultView(i)("acmNo") = dr("acmNo")
+                        dt.DefaultView(i)("acvNo") = dr("acvNo")
+                        dt.DefaultView(i)("acmNo1") = dr("acmNo1")
+                        dt.DefaultView(i)("acvNo1") = dr("acvNo1")
+                        dt.DefaultView(i)("acmNo2") = dr("acmNo2")
+                        dt.DefaultView(i)("acvNo2") = dr("acvNo2")
                         dt.DefaultView(i)("acpPayYear") = intCtrlPayYear
                         dt.DefaultView(i)("acpPayNo") = intCtrlPayNo
                         ' acvSubNo runs on across grid rows. If the first grid row matches two
@@ -211,6 +210,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     str &= "計畫代碼：" & dr.Item("acvPlanCode") & " 超出請示金額。" & vbCrLf
                 End If
             Next
+            If str <> "" Then WebMsgFun.Show(str)
         End Set
     End Property
 
@@ -1857,6 +1857,8 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                             If dg2tb1 IsNot Nothing Then
                                 objDR.Item("acvMemo") = dg2tb1.Text
                             End If
+                            ' The grid row's date memo goes with each of its lines.
+                            objDR.Item("acvDateMemo") = CType(.Items(i).FindControl("TBacvDateMemo"), TextBox).Text
 
                             '預算科目Cost
                             dg2ddl1 = CType(dl1.Items(j).FindControl("DDLdlAcvCostKind"), DropDownList)
@@ -2438,10 +2440,9 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                         objDR.Item("acpPayNo") = intCtrlPayNo
 
 
-                                        ' acvSubNo is the line's position plus one, not the
-                                        ' sub-number in the line's LBdlNo tooltip. The two agree
-                                        ' while lines are numbered 1, 2, 3 with no gaps.
-                                        objDR.Item("acvSubNo") = j + 1
+                                        ' The sub-number is taken from the line's LBdlNo tooltip,
+                                        ' as in AddList2Row.
+                                        objDR.Item("acvSubNo") = CType(dl1.Items(j).FindControl("LBdlNo"), Label).ToolTip.Split(":")(2)
 
                                         If CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList) IsNot Nothing Then
                                             If Not CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList).SelectedValue = "" Then
@@ -2938,9 +2939,9 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
     End Function
 
     ''' <summary>
-    ''' acvDateMemo holds a comma-separated list. Both ByRef values get the 1-based position of the
-    ''' last grid row listing parDateMemo and stay unchanged when none does. The function returns no
-    ''' value of its own.
+    ''' acvDateMemo holds a comma-separated list. parAcvNo gets the 1-based position of the last grid
+    ''' row listing parDateMemo and parAcvSubNo the date's position in that row's list; both stay
+    ''' unchanged when none does. The function returns no value of its own.
     ''' </summary>
     Function GetPayVisaDataNo(ByVal parDateMemo As String, ByRef parAcvNo As Integer, ByRef parAcvSubNo As Integer)
         Dim i, j As Integer
@@ -2951,7 +2952,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 For j = 0 To UBound(aryVisaDate)
                     If Trim(aryVisaDate(j)) = Trim(parDateMemo) Then
                         parAcvNo = i + 1
-                        parAcvSubNo = i + 1
+                        parAcvSubNo = j + 1
 
                     End If
 
