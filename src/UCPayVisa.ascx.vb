@@ -2912,8 +2912,8 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
             ' An edit replaces the payment: the stored lines are deleted and the current tables
             ' inserted again. Lines removed on screen therefore disappear from the database.
-            UpdateDeleteData(, parTrans)
-            UpdateAddData(parTrans)
+            UpdateDeleteData(, objTrans)
+            UpdateAddData(objTrans)
 
             If parTrans Is Nothing Then
                 objTrans.Commit()
