@@ -16,6 +16,8 @@ if [ -n "$missing" ]; then
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null
 fi
 
+# stubs/vbnc finds Roslyn's vbc.exe in the NuGet folder.
+export NUGET_PACKAGES=${NUGET_PACKAGES:-$(dotnet nuget locals global-packages -l | sed 's/^global-packages: *//')}
 dotnet build -nologo -v q stubs/SqlServerStandIn -o .run/standin
 dotnet build -nologo -v q example
 

@@ -15,7 +15,6 @@ Namespace Global.ToolsFun
                                    Optional ByVal parFirstText As String = Nothing, Optional ByVal parFirstValue As String = Nothing,
                                    Optional ByVal parShowCode As Boolean = False, Optional ByVal parSort As Boolean = False)
             parDDL.Items.Clear()
-            parDDL.SelectedIndex = -1
             If parFirstText IsNot Nothing Then parDDL.Items.Add(New ListItem(parFirstText, parFirstValue & ""))
             If parDT Is Nothing Then Return
             Dim objView As New DataView(parDT)
