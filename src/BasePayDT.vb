@@ -30,10 +30,7 @@ Namespace Global.DB.BaseSql.DAT
             Dim q As New SqlQuery
             q.Eq("Y.acmYear", parAcmYear) : q.Eq("Y.acmNo", parAcmNo) : q.Eq("Y.acmNo1", parAcmNo1)
             q.Eq("Y.acpPayYear", parPayYear) : q.Eq("Y.acpPayNo", parPayNo)
-            If parAcvNo > 0 Then q.Eq("Y.acvNo", parAcvNo)
-            If parAcvNo1 > 0 Then q.Eq("Y.acvNo1", parAcvNo1)
-            If parAcmNo2 > 0 Then q.Eq("Y.acmNo2", parAcmNo2)
-            If parAcvNo2 > 0 Then q.Eq("Y.acvNo2", parAcvNo2)
+            q.LineKey("Y.", parAcvNo, parAcvNo1, parAcmNo2, parAcvNo2)
             If parAcvSubNo > 0 Then q.Eq("Y.acvSubNo", parAcvSubNo)
             If parAcvOutlayYear <> 0 Then q.Eq("Y.acvOutlayYear", parAcvOutlayYear)
             If parFK_VisaNo <> 0 Then q.Eq("Y.FK_VisaNo", parFK_VisaNo)
@@ -63,10 +60,7 @@ Namespace Global.DB.BaseSql.DAT
             Dim q As New SqlQuery
             q.Eq("G.acmYear", parAcmYear) : q.Eq("G.acmNo", parAcmNo) : q.Eq("G.acmNo1", parAcmNo1)
             q.Eq("G.acpPayYear", parPayYear) : q.Eq("G.acpPayNo", parPayNo)
-            If parAcvNo > 0 Then q.Eq("G.acvNo", parAcvNo)
-            If parAcvNo1 > 0 Then q.Eq("G.acvNo1", parAcvNo1)
-            If parAcmNo2 > 0 Then q.Eq("G.acmNo2", parAcmNo2)
-            If parAcvNo2 > 0 Then q.Eq("G.acvNo2", parAcvNo2)
+            q.LineKey("G.", parAcvNo, parAcvNo1, parAcmNo2, parAcvNo2)
             If Trim(parSelect) = "" Then parSelect = "G.*, K.akName AS accKindName, S.orgName AS OrgName, P.plnPlanName AS PlanName, P.plnAliasNo, O.oulOutlayName AS OulName"
             Return q.Fill(SqlQuery.SelectSql(parSelect) &
                 " FROM payVisaGBA G" & CodeJoins("G", False) & q.WhereSql &

@@ -93,11 +93,8 @@ Namespace Global.DB.BaseSql.DAT
             Dim q As New SqlQuery
             q.Eq("acmYear", parAcmYear) : q.Eq("acmNo", parAcmNo) : q.Eq("acmNo1", parAcmNo1)
             q.Eq("acpPayYear", parPayYear) : q.Eq("acpPayNo", parPayNo)
-            If parAcvNo > 0 Then q.Eq("acvNo", parAcvNo)
+            q.LineKey("", parAcvNo, parAcvNo1, parAcmNo2, parAcvNo2)
             If parAcvSubNo > 0 Then q.Eq("acvSubNo", parAcvSubNo)
-            If parAcvNo1 > 0 Then q.Eq("acvNo1", parAcvNo1)
-            If parAcmNo2 > 0 Then q.Eq("acmNo2", parAcmNo2)
-            If parAcvNo2 > 0 Then q.Eq("acvNo2", parAcvNo2)
             q.Exec("DELETE FROM payVisaGBA" & q.WhereSql, parSqlCm, parTrans, parConn)
         End Sub
     End Class

@@ -27,10 +27,7 @@ Namespace Global.DB.Prod.DAT
             Dim strPaid As String = "SELECT SUM(COALESCE(Y.acvMoney, 0) + COALESCE(Y.acvAdjustMoney, 0))" & PayOfLine
             Dim strLeft As String = "V.acvMoney - COALESCE((" & strPaid & "), 0)"
             q.Eq("V.acmYear", parAcmYear) : q.Eq("V.acmNo", parAcmNo) : q.Eq("V.acmNo1", parAcmNo1)
-            If parAcvNo > 0 Then q.Eq("V.acvNo", parAcvNo)
-            If parAcvNo1 > 0 Then q.Eq("V.acvNo1", parAcvNo1)
-            If parAcmNo2 > 0 Then q.Eq("V.acmNo2", parAcmNo2)
-            If parAcvNo2 > 0 Then q.Eq("V.acvNo2", parAcvNo2)
+            q.LineKey("V.", parAcvNo, parAcvNo1, parAcmNo2, parAcvNo2)
             If parAcmMonth <> 0 Then q.Eq("M.acmMonth", parAcmMonth)
             If parAcvBgtYear <> 0 Then q.Eq("V.acvBgtYear", parAcvBgtYear)
             If parAcvBgtMonth <> 0 Then q.Eq("V.acvBgtMonth", parAcvBgtMonth)

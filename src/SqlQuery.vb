@@ -36,6 +36,15 @@ Namespace Global.DB
             strConds &= Cond(parCol, parValue, parOp)
         End Sub
 
+        ''' <summary>Adds the line-key parts acvNo, acvNo1, acmNo2 and acvNo2 of parAlias; 0 or less means any.</summary>
+        Public Sub LineKey(ByVal parAlias As String, ByVal parAcvNo As Integer, ByVal parAcvNo1 As Integer, ByVal parAcmNo2 As Integer, ByVal parAcvNo2 As Integer)
+            Dim aryCols() As String = {"acvNo", "acvNo1", "acmNo2", "acvNo2"}
+            Dim aryVals() As Integer = {parAcvNo, parAcvNo1, parAcmNo2, parAcvNo2}
+            For i As Integer = 0 To 3
+                If aryVals(i) > 0 Then Eq(parAlias & aryCols(i), aryVals(i))
+            Next
+        End Sub
+
         ''' <summary>
         ''' Codes in force on parDate (text such as "2026/03/31" or "2026/3/5"; Nothing or "" adds
         ''' nothing): started by then and, unless parWithStopped, not stopped before. NULL dates are
