@@ -10,7 +10,7 @@
         <asp:Button ID="BtnSave" runat="server" Text="儲存" />
         <asp:Button ID="BtnCancel" runat="server" Text="取消" />
         <asp:Button ID="BtnDelete" runat="server" Text="刪除" />
-        <asp:Label ID="LBMsg" runat="server" ForeColor="Red" />
+        <asp:Label ID="LBMsg" runat="server" ForeColor="Red" EnableViewState="false" />
         <uc:PayVisa ID="UC1" runat="server" />
         <p>
             本次付款合計 <asp:Label ID="LBVisaMoney" runat="server" />

@@ -917,6 +917,14 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     objDR.Item("inspect") = dg2tb2.Value
                 End If
 
+                '日期備註
+                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBacvDateMemo"), TextBox)
+                If cCtrl IsNot Nothing Then
+                    RaiseEvent ConvertDateMemoNumToDate(cCtrl.Text)
+                    objDR.Item("acvDateMemo") = strDateMemoTxt
+                    strDateMemoTxt = ""
+                End If
+
                 '業務科室
                 Dim dg2ddl1 As DropDownList
                 ' The department comes from the one shared drop-down and is written into every

@@ -98,6 +98,9 @@ Public Class JobTests
         b.Click("BtnSave")
         Assert.Contains("第1筆預算超出原動支剩餘金額。", b.Html)
         Assert.Empty(Db.Lines(2).Rows)
+        b.SetValue("TBdlAcvMoney", "7,000")
+        b.Click("BtnSave")
+        Assert.DoesNotContain("預算超出", b.Html)
     End Sub
 
     <Fact>
@@ -206,6 +209,8 @@ Public Class JobTests
         b.Click("BtnEdit")
         Assert.Equal("1150305", b.Value("TBacvDateMemo"))
         b.SetValue("TBacvDateMemo", "1150305,1150310")
+        b.Click("BtnSplit", 1)
+        Assert.Equal("1150305,1150310", b.Value("TBacvDateMemo"))
         b.Click("BtnSave")
         Assert.Equal("2026/03/05,2026/03/10", Db.Lines(1).Rows(0)("acvDateMemo"))
         Assert.Equal("1150305,1150310", b.Value("TBacvDateMemo"))
