@@ -6,6 +6,11 @@ Namespace Global.DB.BasicData.DAT
             Return New SqlQuery().Fill("SELECT akCode, akName FROM codAccKind ORDER BY akCode")
         End Function
 
+        ''' <summary>The cost kinds (預算科目): ckCode, ckName.</summary>
+        Public Shared Function GetCostKindDT() As DataTable
+            Return New SqlQuery().Fill("SELECT ckCode, ckName FROM codCostKind ORDER BY ckCode")
+        End Function
+
         ''' <summary>
         ''' The budget sources: Code (orgCode) and Name (orgName, or code, parSep and name when
         ''' parShowCode), or the select list parSelect (alias S). Filters, each skipped when Nothing or

@@ -1168,6 +1168,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
             If .Items.Count > 0 Then
                 tab5DT = DB.BasicData.DAT.DAL.CodLocalAuditName.GetSelectDTForDDL()
+                tmpCostDT = BasicDataDT.GetCostKindDT()
             End If
 
             For j = 0 To .Items.Count - 1
@@ -1474,7 +1475,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     If inspect Is Nothing OrElse IsDBNull(inspect) Then
                                         ddl1.SelectedIndex = 0
                                     Else
-                                        ddl1.SelectedIndex = inspect
+                                        ddl1.SelectedIndex = ToolsFun.WebDDListFun.FindIdx(ddl1.Items, inspect.ToString)
                                     End If
                                 Else
 
@@ -1807,12 +1808,12 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBizName"), TextBox)
                                     If dg2tb1 IsNot Nothing Then
                                         If dg2tb1.ToolTip.IndexOf(":") > 0 Then
-                                            objDR.Item("acvOutlayYear") = dg2ddl1.SelectedValue.Split(":")(0)
-                                            objDR.Item("acvBizCode") = dg2ddl1.SelectedValue.Split(":")(1)
+                                            objDR.Item("acvOutlayYear") = dg2tb1.ToolTip.Split(":")(0)
+                                            objDR.Item("acvBizCode") = dg2tb1.ToolTip.Split(":")(1)
                                         Else
-                                            objDR.Item("acvBizCode") = dg2ddl1.SelectedValue
+                                            objDR.Item("acvBizCode") = dg2tb1.ToolTip
                                         End If
-                                        objDR.Item("BizName") = dg2ddl1.SelectedItem.Text
+                                        objDR.Item("BizName") = dg2tb1.Text
                                     End If
                                 End If
                             End If

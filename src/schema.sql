@@ -176,7 +176,7 @@ CREATE TABLE codCostKind (
     ckName varchar(50)
 );
 
--- Code 0 is the empty choice; codes run 0, 1, 2, … without gaps.
+-- Code 0 is the empty choice.
 CREATE TABLE codLocalAudit (
     laCode int NOT NULL PRIMARY KEY,
     laName varchar(50)

@@ -35,12 +35,16 @@ Public Class JobTests
 
     <Fact>
     Public Sub EditShowsWhatIsLeftPlusThisPayment()
+        ' Inspector codes that are not list positions.
+        Db.Execute("DELETE FROM codLocalAudit WHERE laCode = 0")
         b.Open(1)
         b.Click("BtnEdit")
         Assert.Equal("10,000", b.Value("TBdgAcvMoney"))
         Assert.Equal("3,000", b.Value("TBdlAcvMoney"))
         Assert.DoesNotContain(b.Names("TBdlAcvMoney")(0), b.Disabled)
         Assert.Equal("C1", b.Value("DDLdlAcvCostKind"))
+        Assert.Equal({"C1", "C2"}, b.Options(b.Names("DDLdlAcvCostKind")(0)))
+        Assert.Equal("1", b.Value("DDLdlInspect"))
     End Sub
 
     <Fact>
