@@ -533,7 +533,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 For i = 0 To .Items.Count - 1
                     '建立黃色底線說明
                     Dim dg2lb1 As Label
-                    dg2lb1 = CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                    dg2lb1 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
                     If dg2lb1 IsNot Nothing Then
                         ' This tooltip is the only place where a grid row's seven-part key
                         ' survives a postback. It reads
@@ -547,13 +547,13 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
        objGrid2DT.Rows(i).Item("acvNo") & ":" & Val(objGrid2DT.Rows(i).Item("acmNo1") & "") & ":" &
        Val(objGrid2DT.Rows(i).Item("acvNo1") & "") & ":" & Val(objGrid2DT.Rows(i).Item("acmNo2") & "") & ":" &
        Val(objGrid2DT.Rows(i).Item("acvNo2") & "")
-                        CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label).ToolTip = strToolTip
+                        CType(.Items(i).FindControl("LBdgAcvNo"), Label).ToolTip = strToolTip
                     End If
 
                     Dim dg2tb1 As TextBox
 
                     '預算年度
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtYear"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgBgtYear"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         dg2tb1.Text = Val(objGrid2DT.Rows(i).Item("acvBgtYear") & "")
                         dg2tb1.Enabled = False
@@ -561,14 +561,14 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
 
                     '預算月份
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtMonth"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgBgtMonth"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         dg2tb1.Text = Val(objGrid2DT.Rows(i).Item("acvBgtMonth") & "")
                         dg2tb1.Enabled = False
                     End If
 
                     '收支科目
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAccKindName"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgAccKindName"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         dg2tb1.Text = objGrid2DT.Rows(i).Item("AccKindName") & ""
                         dg2tb1.ToolTip = objGrid2DT.Rows(i).Item("acvAccKind") & ""
@@ -576,7 +576,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
 
                     '預算來源
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtSourName"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgBgtSourName"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         dg2tb1.Text = objGrid2DT.Rows(i).Item("orgName") & ""
                         dg2tb1.ToolTip = objGrid2DT.Rows(i).Item("acvBgtSourceCode") & ""
@@ -585,7 +585,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
 
                     '業務單位別
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtDepName"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgBgtDepName"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         If (objGrid2DT.Rows(i).Item("acvBgtDepCode") & "") = "" Then
                             dg2tb1.Text = ""
@@ -600,7 +600,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
 
                     '用途別母代碼
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBizName"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgBizName"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         If (objGrid2DT.Rows(i).Item("BizName") & "") = "" Then
                             dg2tb1.Text = ""
@@ -616,7 +616,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
 
                     '報支計畫代碼
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgPlanName"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgPlanName"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         ' The code style is read from appSettings once per session and cached. "1"
                         ' shows the alias number before the plan name; any other value shows the
@@ -633,7 +633,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
 
 
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgOulName"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgOulName"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         If (objGrid2DT.Rows(i).Item("acvOutlayCode") & "") <> "" Then
                             dg2tb1.Text = (objGrid2DT.Rows(i).Item("acvOutlayCode") & " ") & objGrid2DT.Rows(i).Item("OulName") & ""
@@ -648,7 +648,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
 
                     '本次付款金額
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvMoney"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         ' In edit mode this payment's own amount is added back, because saving
                         ' deletes and reinserts it. 3,000 left plus 2,000 in this payment shows
@@ -668,7 +668,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
 
                     RaiseEvent ConvertDateMemoDateToNum(objGrid2DT.Rows(i).Item("acvDateMemo") & "")
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBacvDateMemo"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBacvDateMemo"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         dg2tb1.Text = strDateMemoNum
                         ' Cleared after use, so a row whose event sets nothing shows blank instead
@@ -683,7 +683,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
 
                     '備註
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvMemo"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgAcvMemo"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         dg2tb1.Text = objGrid2DT.Rows(i).Item("acvMemo") & ""
                         dg2tb1.Enabled = False
@@ -691,7 +691,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
 
                     '預算科目(Cost)
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvCostKind"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgAcvCostKind"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         dg2tb1.Text = objGrid2DT.Rows(i).Item("CostKindName") & ""
                         dg2tb1.Enabled = False
@@ -700,14 +700,14 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                     '是否為訂金
                     Dim dg2cb1 As CheckBox
-                    dg2cb1 = CType(CType(.Items(i), DataGridItem).FindControl("CBdgPrePayFlag"), CheckBox)
+                    dg2cb1 = CType(.Items(i).FindControl("CBdgPrePayFlag"), CheckBox)
                     If dg2cb1 IsNot Nothing Then
                         dg2cb1.Checked = IIf((objGrid2DT.Rows(i).Item("acvPrePayFlag") & "") = "1", True, False)
                         dg2cb1.Enabled = False
                     End If
 
                     '驗收人員
-                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgInspectName"), TextBox)
+                    dg2tb1 = CType(.Items(i).FindControl("TBdgInspectName"), TextBox)
                     If dg2tb1 IsNot Nothing Then
                         Dim inspect = objGrid2DT.Rows(i).Item("inspect")
                         Dim dg2tb2 As HiddenField = CType(.Items(i).FindControl("TBdgInspect"), HiddenField)
@@ -781,7 +781,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                 '代入請示號
                 Dim dg2lb1 As Label
-                dg2lb1 = CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                dg2lb1 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
                 If dg2lb1 IsNot Nothing Then
                     strToolTip = dg2lb1.ToolTip.Split(":")
 
@@ -797,40 +797,40 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 Dim cCtrl As TextBox
 
                 '預算年度
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtYear"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgBgtYear"), TextBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvBgtYear") = cCtrl.Text
                 End If
 
                 '預算月份
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtMonth"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgBgtMonth"), TextBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvBgtMonth") = cCtrl.Text
                 End If
 
                 '收支科目
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAccKindName"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgAccKindName"), TextBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvAccKind") = cCtrl.ToolTip
                     objDR.Item("AccKindName") = cCtrl.Text
                 End If
 
                 '預算來源
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtSourName"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgBgtSourName"), TextBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvBgtSourceCode") = cCtrl.ToolTip
                     objDR.Item("orgName") = cCtrl.Text
                 End If
 
                 '業務辦理機關
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtDepName"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgBgtDepName"), TextBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvBgtDepName") = cCtrl.Text
                     objDR.Item("acvBgtDepCode") = cCtrl.ToolTip
                 End If
 
                 '業務單位別(母用途別)
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBizName"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgBizName"), TextBox)
                 If cCtrl IsNot Nothing Then
                     ' IndexOf > 0 needs a ":" after at least one character. A value without one,
                     ' or starting with one, is taken whole as the code.
@@ -845,7 +845,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 End If
 
                 '計畫代碼 
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgPlanName"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgPlanName"), TextBox)
                 If cCtrl IsNot Nothing Then
                     If cCtrl.ToolTip.IndexOf(":") > 0 Then
                         objDR.Item("acvOutlayYear") = cCtrl.ToolTip.Split(":")(0)
@@ -865,7 +865,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     End If
                 End If
 
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgOulName"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgOulName"), TextBox)
                 If cCtrl IsNot Nothing Then
                     If cCtrl.ToolTip.IndexOf(":") > 0 Then
                         objDR.Item("acvOutlayYear") = cCtrl.ToolTip.Split(":")(0)
@@ -883,7 +883,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 End If
 
                 '金額
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvMoney"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox)
                 If cCtrl IsNot Nothing Then
                     ' Stores the shown amount, which in edit mode includes this payment's own
                     ' amount.
@@ -891,13 +891,13 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 End If
 
                 '備註
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvMemo"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgAcvMemo"), TextBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvMemo") = cCtrl.Text
                 End If
 
                 '成本科目(Cost)
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvCostKind"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBdgAcvCostKind"), TextBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvCostKind") = cCtrl.ToolTip
                     objDR.Item("CostKindName") = cCtrl.Text
@@ -905,20 +905,20 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                 '是否為訂金
                 Dim cb As CheckBox
-                cb = CType(CType(.Items(i), DataGridItem).FindControl("CBdgPrePayFlag"), CheckBox)
+                cb = CType(.Items(i).FindControl("CBdgPrePayFlag"), CheckBox)
                 If cCtrl IsNot Nothing Then
                     objDR.Item("acvPrePayFlag") = IIf(cb.Checked, "1", "0")
                 End If
 
                 '驗收人員
                 Dim dg2tb2 As HiddenField
-                dg2tb2 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgInspect"), HiddenField)
+                dg2tb2 = CType(.Items(i).FindControl("TBdgInspect"), HiddenField)
                 If dg2tb2 IsNot Nothing Then
                     objDR.Item("inspect") = dg2tb2.Value
                 End If
 
                 '日期備註
-                cCtrl = CType(CType(.Items(i), DataGridItem).FindControl("TBacvDateMemo"), TextBox)
+                cCtrl = CType(.Items(i).FindControl("TBacvDateMemo"), TextBox)
                 If cCtrl IsNot Nothing Then
                     RaiseEvent ConvertDateMemoNumToDate(cCtrl.Text)
                     objDR.Item("acvDateMemo") = strDateMemoTxt
@@ -979,7 +979,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
 
                 Dim dg2lb1 As Label
-                dg2lb1 = CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                dg2lb1 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
 
                 If dg2lb1 IsNot Nothing Then
 
@@ -993,8 +993,8 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
 
 
-                    CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList).DataSource = objList1DT.DefaultView
-                    CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList).DataBind()
+                    CType(.Items(i).FindControl("DataList1"), DataList).DataSource = objList1DT.DefaultView
+                    CType(.Items(i).FindControl("DataList1"), DataList).DataBind()
                 End If
             Next
 
@@ -1032,8 +1032,8 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                 Dim dg2lb1 As Label
                 Dim dg2tb4 As TextBox
-                dg2lb1 = CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label)
-                dg2tb4 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvMoney"), TextBox)
+                dg2lb1 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
+                dg2tb4 = CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox)
 
                 ' Val stops at the first comma, so this tests only the sign: "1,200" reads as 1
                 ' and still counts as positive. parAddZeroData, set by BtnSplit_Click, adds a line
@@ -1088,7 +1088,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 Else
                                     objDR.Item("acvMoney") = DBNull.Value
                                 End If
-                                objDR.Item("acvMemo") = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAcvMemo"), TextBox).Text
+                                objDR.Item("acvMemo") = CType(.Items(i).FindControl("TBdgAcvMemo"), TextBox).Text
                             Else
                                 If bolTmp1 = False AndAlso Val(Replace(dg2tb4.Text, ",", "")) > 0 Then
                                     bolTmp1 = True
@@ -1101,7 +1101,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                             If strCtrlDefAcvPrePayFlag <> Nothing Then
                                 objDR.Item("acvPrePayFlag") = strCtrlDefAcvPrePayFlag  '從basedatadt決定是否自動設定“訂金”選項
                             Else
-                                objDR.Item("acvPrePayFlag") = IIf(CType(CType(.Items(i), DataGridItem).FindControl("CBdgPrePayFlag"), CheckBox).Checked, "1", "0")
+                                objDR.Item("acvPrePayFlag") = IIf(CType(.Items(i).FindControl("CBdgPrePayFlag"), CheckBox).Checked, "1", "0")
                             End If
 
                             If strCtrlDefAcvShouldPayFlag <> Nothing Then
@@ -1111,7 +1111,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 objDR.Item("acvPrePayFlag") = strCtrlDefAcvShouldPayFlag  '自動設定應付帳戶記錄時，訂金選項一併依此設定
                                 objDR.Item("acvShouldPayFlag") = strCtrlDefAcvShouldPayFlag  '從basedatadt決定是否自動設定“應付帳戶記錄”選項
                             Else
-                                cb = CType(CType(.Items(i), DataGridItem).FindControl("CBdgShouldPayFlag"), CheckBox)
+                                cb = CType(.Items(i).FindControl("CBdgShouldPayFlag"), CheckBox)
                                 If cb IsNot Nothing Then
                                     objDR.Item("acvShouldPayFlag") = IIf(cb.Checked, "1", "0")
                                 End If
@@ -1172,7 +1172,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
             End If
 
             For j = 0 To .Items.Count - 1
-                dg2tb1 = CType(CType(.Items(j), DataGridItem).FindControl("TBdgAcvMoney"), TextBox)
+                dg2tb1 = CType(.Items(j).FindControl("TBdgAcvMoney"), TextBox)
                 If dg2tb1 IsNot Nothing Then
                     ' dbTmp2 is the grid row's allowed amount. Commas are removed because Val
                     ' stops at the first comma, so "12,500" would read as 12.
@@ -1186,7 +1186,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
 
                 Dim dg2lb1 As Label
-                dg2lb1 = CType(CType(.Items(j), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                dg2lb1 = CType(.Items(j).FindControl("LBdgAcvNo"), Label)
 
                 If dg2lb1 IsNot Nothing Then
                     strCtrlName = (dg2lb1.ToolTip).Split(":")
@@ -1194,10 +1194,10 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                         " And acvNo=" & strCtrlName(2) & " And acmNo1=" & strCtrlName(3) &
                         " And acvNo1= " & strCtrlName(4) & " And acmNo2=" & strCtrlName(5) & " And acvNo2= " & strCtrlName(6)
 
-                    dl1 = CType(CType(.Items(j), DataGridItem).FindControl("DataList1"), DataList)
+                    dl1 = CType(.Items(j).FindControl("DataList1"), DataList)
                 End If
 
-                tb1 = CType(CType(.Items(j), DataGridItem).FindControl("TBdgBgtDepName"), TextBox)
+                tb1 = CType(.Items(j).FindControl("TBdgBgtDepName"), TextBox)
                 If tb1 IsNot Nothing Then
                     strBgtDepNo = tb1.ToolTip
                     strBgtDepName1 = tb1.Text
@@ -1224,9 +1224,9 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 ' so tmpDT and tmp3DT are not read.
                                 Dim intPlnComYear2 As Integer = 0
                                 Dim strPlnCode As String = ""
-                                If CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgPlanName"), TextBox) IsNot Nothing Then
-                                    If CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgPlanName"), TextBox).ToolTip <> "" Then
-                                        strCtrlName = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgPlanName"), TextBox).ToolTip.Split(":")
+                                If CType(DataGrid2.Items(j).FindControl("TBdgPlanName"), TextBox) IsNot Nothing Then
+                                    If CType(DataGrid2.Items(j).FindControl("TBdgPlanName"), TextBox).ToolTip <> "" Then
+                                        strCtrlName = CType(DataGrid2.Items(j).FindControl("TBdgPlanName"), TextBox).ToolTip.Split(":")
                                         If UBound(strCtrlName) = 1 Then
                                             intPlnComYear2 = Val(strCtrlName(0))
                                             strPlnCode = strCtrlName(1)
@@ -1239,9 +1239,9 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 intPlnComYear2 = 0
                                 strPlnCode = ""
 
-                                If CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgOulName"), TextBox) IsNot Nothing Then
-                                    If CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgOulName"), TextBox).ToolTip <> "" Then
-                                        strCtrlName = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgOulName"), TextBox).ToolTip.Split(":")
+                                If CType(DataGrid2.Items(j).FindControl("TBdgOulName"), TextBox) IsNot Nothing Then
+                                    If CType(DataGrid2.Items(j).FindControl("TBdgOulName"), TextBox).ToolTip <> "" Then
+                                        strCtrlName = CType(DataGrid2.Items(j).FindControl("TBdgOulName"), TextBox).ToolTip.Split(":")
                                         If UBound(strCtrlName) = 1 Then
                                             intPlnComYear2 = Val(strCtrlName(0))
                                             strPlnCode = strCtrlName(1)
@@ -1271,7 +1271,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 intBtnFlag = 1
                             End If
 
-                            dg2img = CType(CType(dl1.Items(i), DataListItem).FindControl("IMdlacvExchNo"), Image)
+                            dg2img = CType(dl1.Items(i).FindControl("IMdlacvExchNo"), Image)
                             If dg2img IsNot Nothing Then
                                 dg2img.ToolTip = IIf(Trim(objList1DT.DefaultView(i)("acvExchNo") & "") <> "", "傳票號碼：", "") & Trim(objList1DT.DefaultView(i)("acvExchNo") & "")
                                 If Trim(dg2img.ToolTip) = "" Then
@@ -1316,7 +1316,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     ToolsFun.WebDDListFun.SetItems(dg2ddl1, tmpAccKindDT)
 
                                     If objList1DT.DefaultView(i)("acvAccKind") & "" = "" Then
-                                        dg2tb1 = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgAccKindName"), TextBox)
+                                        dg2tb1 = CType(DataGrid2.Items(j).FindControl("TBdgAccKindName"), TextBox)
                                         If dg2tb1 IsNot Nothing Then
                                             dg2ddl1.SelectedIndex = ToolsFun.WebDDListFun.FindIdx(dg2ddl1.Items, dg2tb1.ToolTip)
                                         End If
@@ -1340,7 +1340,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                             dg2ddl1 = CType(dl1.Items(i).FindControl("DDLdlBgtSour"), DropDownList)
                             If dg2ddl1 IsNot Nothing Then
                                 dg2ddl1.Enabled = bolTmp1
-                                dg2tb1 = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgBgtSourName"), TextBox)
+                                dg2tb1 = CType(DataGrid2.Items(j).FindControl("TBdgBgtSourName"), TextBox)
 
                                 objListItem = New ListItem
                                 objListItem.Text = dg2tb1.Text
@@ -1367,7 +1367,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                             dg2ddl1 = CType(dl1.Items(i).FindControl("DDLdlBizName"), DropDownList)
                             If dg2ddl1 IsNot Nothing Then
                                 dg2ddl1.Enabled = bolTmp1
-                                dg2tb1 = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgBizName"), TextBox)
+                                dg2tb1 = CType(DataGrid2.Items(j).FindControl("TBdgBizName"), TextBox)
 
                                 objListItem = New ListItem
                                 objListItem.Text = dg2tb1.Text
@@ -1388,7 +1388,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     ' A line with no plan of its own takes the grid row's plan,
                                     ' kept as "outlayYear:planCode" in the TBdgPlanName tooltip.
                                     If objList1DT.DefaultView(i)("acvPlanCode") & "" = "" Then
-                                        strPlanCode = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgPlanName"), TextBox).ToolTip
+                                        strPlanCode = CType(DataGrid2.Items(j).FindControl("TBdgPlanName"), TextBox).ToolTip
                                     Else
                                         strPlanCode = objList1DT.DefaultView(i)("acvOutlayYear") & ":" & objList1DT.DefaultView(i)("acvPlanCode") & ""
                                     End If
@@ -1422,9 +1422,9 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     Dim intOutlayComYear As Integer = 0
                                     Dim strOutlayCode As String = ""
 
-                                    If CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgOulName"), TextBox) IsNot Nothing Then
-                                        If CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgOulName"), TextBox).ToolTip <> "" Then
-                                            strCtrlName = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgOulName"), TextBox).ToolTip.Split(":")
+                                    If CType(DataGrid2.Items(j).FindControl("TBdgOulName"), TextBox) IsNot Nothing Then
+                                        If CType(DataGrid2.Items(j).FindControl("TBdgOulName"), TextBox).ToolTip <> "" Then
+                                            strCtrlName = CType(DataGrid2.Items(j).FindControl("TBdgOulName"), TextBox).ToolTip.Split(":")
                                             If UBound(strCtrlName) = 1 Then
                                                 intOutlayComYear = Val(strCtrlName(0))
                                                 strOutlayCode = strCtrlName(1)
@@ -1501,17 +1501,17 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     ' it stays on.
                                     If i = dl1.Items.Count - 1 Then
                                         If strCtrlUserLevel <= 2 AndAlso strCtrlModFlag = "2" Then
-                                            CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("BtnSplit"), Button).Enabled = False
+                                            CType(DataGrid2.Items(j).FindControl("BtnSplit"), Button).Enabled = False
                                         Else
                                             If dbTmp2 = dbTmp1 Then
-                                                CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("BtnSplit"), Button).Enabled = False
+                                                CType(DataGrid2.Items(j).FindControl("BtnSplit"), Button).Enabled = False
                                             Else
-                                                CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("BtnSplit"), Button).Enabled = True
+                                                CType(DataGrid2.Items(j).FindControl("BtnSplit"), Button).Enabled = True
                                             End If
                                         End If
                                     End If
                                 Else
-                                    CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("BtnSplit"), Button).Enabled = False
+                                    CType(DataGrid2.Items(j).FindControl("BtnSplit"), Button).Enabled = False
                                 End If
 
                                 ' In add mode a line with no amount keeps an empty box instead of
@@ -1555,7 +1555,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 ' The cost kind uses the same fallback: the grid row's tooltip
                                 ' code applies when the line has none.
                                 If strCost = "" Then
-                                    dg2tb1 = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgAcvCostKind"), TextBox)
+                                    dg2tb1 = CType(DataGrid2.Items(j).FindControl("TBdgAcvCostKind"), TextBox)
                                     If dg2tb1 IsNot Nothing Then
                                         strCost = dg2tb1.ToolTip
                                     End If
@@ -1657,13 +1657,13 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 btnGBA.Enabled = bolTmp1
                             End If
 
-                            dg2tb1 = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("TBdgAdjustMoney"), TextBox)
+                            dg2tb1 = CType(DataGrid2.Items(j).FindControl("TBdgAdjustMoney"), TextBox)
                             If dg2tb1 IsNot Nothing Then
                                 dg2tb1.Text = Format(Val(objList1DT.DefaultView(i)("acvAdjustMoney") & ""), "#,0")
                                 dg2tb1.Enabled = bolTmp1
                             End If
 
-                            dg2cb1 = CType(CType(DataGrid2.Items(j), DataGridItem).FindControl("CBdgClose"), CheckBox)
+                            dg2cb1 = CType(DataGrid2.Items(j).FindControl("CBdgClose"), CheckBox)
                             If dg2cb1 IsNot Nothing Then
                                 dg2cb1.Checked = IIf((objList1DT.DefaultView(i)("acvFinalKind") & "") = "1", True, False)
                                 ' The tooltip keeps the stored close date, so SaveList1Data can
@@ -1679,8 +1679,8 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 ' With no lines, the split button follows edit mode alone, so the user can add the
                 ' first line.
                 If dl1.Items.Count = 0 Then
-                    If CType(CType(.Items(j), DataGridItem).FindControl("BtnSplit"), Button) IsNot Nothing Then
-                        CType(CType(.Items(j), DataGridItem).FindControl("BtnSplit"), Button).Enabled = bolTmp1
+                    If CType(.Items(j).FindControl("BtnSplit"), Button) IsNot Nothing Then
+                        CType(.Items(j).FindControl("BtnSplit"), Button).Enabled = bolTmp1
                     End If
                 End If
             Next
@@ -1715,7 +1715,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         With DataGrid2
 
             For i = 0 To .Items.Count - 1
-                lbl1 = CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                lbl1 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
                 If lbl1 IsNot Nothing Then
                     strCtrlName = lbl1.ToolTip.Split(":")
                     acmYear = strCtrlName(0)
@@ -1727,7 +1727,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                     acvNo2 = strCtrlName(6)
                 End If
 
-                dl1 = CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList)
+                dl1 = CType(.Items(i).FindControl("DataList1"), DataList)
 
                 If Not dl1 Is Nothing Then
                     For j = 0 To dl1.Items.Count - 1
@@ -1771,7 +1771,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 objDR.Item("acvAccKind") = dg2ddl1.SelectedValue
                                 objDR.Item("AccKindName") = dg2ddl1.SelectedItem.Text
                             Else
-                                dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAccKindName"), TextBox)
+                                dg2tb1 = CType(.Items(i).FindControl("TBdgAccKindName"), TextBox)
                                 If dg2tb1 IsNot Nothing Then
                                     objDR.Item("acvAccKind") = dg2tb1.ToolTip
                                     objDR.Item("AccKindName") = dg2tb1.Text
@@ -1784,7 +1784,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 objDR.Item("acvBgtSourceCode") = dg2ddl1.SelectedValue
                                 objDR.Item("orgName") = dg2ddl1.SelectedItem.Text
                             Else
-                                dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBgtSourName"), TextBox)
+                                dg2tb1 = CType(.Items(i).FindControl("TBdgBgtSourName"), TextBox)
                                 If dg2tb1 IsNot Nothing Then
                                     objDR.Item("acvBgtSourceCode") = dg2tb1.ToolTip
                                     objDR.Item("orgName") = dg2tb1.Text
@@ -1805,7 +1805,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                                     objDR.Item("BizName") = dg2ddl1.SelectedItem.Text
                                 Else
-                                    dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgBizName"), TextBox)
+                                    dg2tb1 = CType(.Items(i).FindControl("TBdgBizName"), TextBox)
                                     If dg2tb1 IsNot Nothing Then
                                         If dg2tb1.ToolTip.IndexOf(":") > 0 Then
                                             objDR.Item("acvOutlayYear") = dg2tb1.ToolTip.Split(":")(0)
@@ -1991,12 +1991,12 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                             ' only onto the row for the last DataList1 item. If that item was
                             ' dropped by the delete rule above, they are not saved.
                             If j = dl1.Items.Count - 1 Then
-                                dg2tb1 = CType(CType(.Items(i), DataGridItem).FindControl("TBdgAdjustMoney"), TextBox)
+                                dg2tb1 = CType(.Items(i).FindControl("TBdgAdjustMoney"), TextBox)
                                 If dg2tb1 IsNot Nothing Then
                                     objDR.Item("acvAdjustMoney") = Val(Replace(dg2tb1.Text, ",", ""))
                                 End If
 
-                                dg2cb1 = CType(CType(.Items(i), DataGridItem).FindControl("CBdgClose"), CheckBox)
+                                dg2cb1 = CType(.Items(i).FindControl("CBdgClose"), CheckBox)
                                 If dg2cb1 IsNot Nothing Then
                                     If dg2cb1.Checked Then
                                         objDR.Item("acvFinalKind") = "1"
@@ -2150,7 +2150,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         With DataGrid2
             For i As Integer = 0 To .Items.Count - 1
 
-                dl1 = CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList)
+                dl1 = CType(.Items(i).FindControl("DataList1"), DataList)
                 If dl1 IsNot Nothing Then
                     For j As Integer = 0 To dl1.Items.Count - 1
 
@@ -2194,13 +2194,13 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
         With DataGrid2
             For j = 0 To .Items.Count - 1
-                dg2lb3 = CType(CType(.Items(j), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                dg2lb3 = CType(.Items(j).FindControl("LBdgAcvNo"), Label)
                 If dg2lb3 IsNot Nothing Then
                     strCtrlName = (dg2lb3.ToolTip).Split(":")
-                    dl1 = CType(CType(.Items(j), DataGridItem).FindControl("DataList1"), DataList)
+                    dl1 = CType(.Items(j).FindControl("DataList1"), DataList)
                     If dl1 IsNot Nothing Then
                         For i = 0 To dl1.Items.Count - 1
-                            lbl1 = CType(CType(dl1.Items(i), DataListItem).FindControl("LBdlNo"), Label)
+                            lbl1 = CType(dl1.Items(i).FindControl("LBdlNo"), Label)
                             If lbl1 IsNot Nothing Then
                                 strCtrlNum = lbl1.ToolTip.Split(":")
 
@@ -2213,7 +2213,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
 
                                 Dim dlv3 As DataList
-                                dlv3 = CType(CType(dl1.Items(i), DataListItem).FindControl("DataList2"), DataList)
+                                dlv3 = CType(dl1.Items(i).FindControl("DataList2"), DataList)
                                 dlv3.DataSource = objList2DT.DefaultView
                                 dlv3.DataBind()
                             End If
@@ -2260,7 +2260,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                     For i = 0 To dl1.Items.Count - 1
 
-                        lbl = CType(CType(dl1.Items(i), DataListItem).FindControl("LBdlNo"), Label)
+                        lbl = CType(dl1.Items(i).FindControl("LBdlNo"), Label)
                         If lbl IsNot Nothing Then
                             strCtrlNm = (lbl.ToolTip).Split(":")
 
@@ -2415,22 +2415,22 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         objList2DT.Clear()
         With DataGrid2
             For i = 0 To .Items.Count - 1
-                If CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList) IsNot Nothing Then
+                If CType(.Items(i).FindControl("DataList1"), DataList) IsNot Nothing Then
 
-                    dl1 = CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList)
-                    lbl1 = CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                    dl1 = CType(.Items(i).FindControl("DataList1"), DataList)
+                    lbl1 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
 
                     strCtrlName = (lbl1.ToolTip).Split(":")
 
                     For j = 0 To dl1.Items.Count - 1
-                        If CType(CType(dl1.Items(j), DataListItem).FindControl("DataList2"), DataList) IsNot Nothing Then
-                            dl2 = CType(CType(dl1.Items(j), DataListItem).FindControl("DataList2"), DataList)
+                        If CType(dl1.Items(j).FindControl("DataList2"), DataList) IsNot Nothing Then
+                            dl2 = CType(dl1.Items(j).FindControl("DataList2"), DataList)
                             For a = 0 To dl2.Items.Count - 1
 
                                 ' A sub row is kept only when a plan or an outlay is chosen. Kind,
                                 ' source or pre-pay alone are not saved.
-                                If Not CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList).SelectedValue = "" OrElse
-                                    Not CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Oul"), DropDownList).SelectedValue = "" Then
+                                If Not CType(dl2.Items(a).FindControl("DDLdl2Plan"), DropDownList).SelectedValue = "" OrElse
+                                    Not CType(dl2.Items(a).FindControl("DDLdl2Oul"), DropDownList).SelectedValue = "" Then
 
                                     With objList2DT
 
@@ -2453,13 +2453,13 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                         ' as in AddList2Row.
                                         objDR.Item("acvSubNo") = CType(dl1.Items(j).FindControl("LBdlNo"), Label).ToolTip.Split(":")(2)
 
-                                        If CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList) IsNot Nothing Then
-                                            If Not CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList).SelectedValue = "" Then
+                                        If CType(dl2.Items(a).FindControl("DDLdl2Plan"), DropDownList) IsNot Nothing Then
+                                            If Not CType(dl2.Items(a).FindControl("DDLdl2Plan"), DropDownList).SelectedValue = "" Then
 
                                                 '與上述報支計畫相同時不另存，沿用原預設值
-                                                If CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList).SelectedValue <> CType(DataGrid2.Items(i).FindControl("TBdgPlanName"), TextBox).ToolTip Then
-                                                    objDR.Item("acvOutlayYear") = CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList).SelectedValue.Split(":")(0)
-                                                    objDR.Item("acvPlanCode") = CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Plan"), DropDownList).SelectedValue.Split(":")(1)
+                                                If CType(dl2.Items(a).FindControl("DDLdl2Plan"), DropDownList).SelectedValue <> CType(DataGrid2.Items(i).FindControl("TBdgPlanName"), TextBox).ToolTip Then
+                                                    objDR.Item("acvOutlayYear") = CType(dl2.Items(a).FindControl("DDLdl2Plan"), DropDownList).SelectedValue.Split(":")(0)
+                                                    objDR.Item("acvPlanCode") = CType(dl2.Items(a).FindControl("DDLdl2Plan"), DropDownList).SelectedValue.Split(":")(1)
                                                 Else
                                                     objDR.Item("acvOutlayYear") = DBNull.Value
                                                     objDR.Item("acvPlanCode") = DBNull.Value
@@ -2470,31 +2470,31 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                             End If
                                         End If
 
-                                        If CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Oul"), DropDownList) IsNot Nothing Then
-                                            If Not CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Oul"), DropDownList).SelectedValue = "" Then
+                                        If CType(dl2.Items(a).FindControl("DDLdl2Oul"), DropDownList) IsNot Nothing Then
+                                            If Not CType(dl2.Items(a).FindControl("DDLdl2Oul"), DropDownList).SelectedValue = "" Then
 
                                                 ' A chosen outlay replaces the year taken from the
                                                 ' plan.
-                                                objDR.Item("acvOutlayYear") = CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Oul"), DropDownList).SelectedValue.Split(":")(0)
-                                                objDR.Item("acvOutlayCode") = CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Oul"), DropDownList).SelectedValue.Split(":")(1)
+                                                objDR.Item("acvOutlayYear") = CType(dl2.Items(a).FindControl("DDLdl2Oul"), DropDownList).SelectedValue.Split(":")(0)
+                                                objDR.Item("acvOutlayCode") = CType(dl2.Items(a).FindControl("DDLdl2Oul"), DropDownList).SelectedValue.Split(":")(1)
                                             End If
                                         End If
 
-                                        If CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Kind"), DropDownList) IsNot Nothing Then
-                                            If Not CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Kind"), DropDownList).SelectedValue = "" Then
-                                                objDR.Item("acvAccKind") = CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2Kind"), DropDownList).SelectedValue
+                                        If CType(dl2.Items(a).FindControl("DDLdl2Kind"), DropDownList) IsNot Nothing Then
+                                            If Not CType(dl2.Items(a).FindControl("DDLdl2Kind"), DropDownList).SelectedValue = "" Then
+                                                objDR.Item("acvAccKind") = CType(dl2.Items(a).FindControl("DDLdl2Kind"), DropDownList).SelectedValue
                                             End If
                                         End If
 
-                                        If CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2bgtSource"), DropDownList) IsNot Nothing Then
-                                            If Not CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2bgtSource"), DropDownList).SelectedValue = "" Then
-                                                objDR.Item("acvBgtSourceCode") = CType(CType(dl2.Items(a), DataListItem).FindControl("DDLdl2bgtSource"), DropDownList).SelectedValue
+                                        If CType(dl2.Items(a).FindControl("DDLdl2bgtSource"), DropDownList) IsNot Nothing Then
+                                            If Not CType(dl2.Items(a).FindControl("DDLdl2bgtSource"), DropDownList).SelectedValue = "" Then
+                                                objDR.Item("acvBgtSourceCode") = CType(dl2.Items(a).FindControl("DDLdl2bgtSource"), DropDownList).SelectedValue
                                             End If
                                         End If
 
 
-                                        If CType(CType(dl2.Items(a), DataListItem).FindControl("CBdl2PayKind"), CheckBox) IsNot Nothing Then
-                                            objDR.Item("acvPrePayFlag") = If(CType(CType(dl2.Items(a), DataListItem).FindControl("CBdl2PayKind"), CheckBox).Checked, "1", "0")
+                                        If CType(dl2.Items(a).FindControl("CBdl2PayKind"), CheckBox) IsNot Nothing Then
+                                            objDR.Item("acvPrePayFlag") = If(CType(dl2.Items(a).FindControl("CBdl2PayKind"), CheckBox).Checked, "1", "0")
                                         End If
                                         .Rows.Add(objDR)
                                     End With
@@ -2529,16 +2529,16 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 If parGridIndex > -1 Then
                     i = parGridIndex
                 End If
-                If CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList) IsNot Nothing Then
-                    dl1 = CType(CType(.Items(i), DataGridItem).FindControl("DataList1"), DataList)
-                    dg2lb3 = CType(CType(.Items(i), DataGridItem).FindControl("LBdgAcvNo"), Label)
+                If CType(.Items(i).FindControl("DataList1"), DataList) IsNot Nothing Then
+                    dl1 = CType(.Items(i).FindControl("DataList1"), DataList)
+                    dg2lb3 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
                     strCtrlName = (dg2lb3.ToolTip).Split(":")
                     For j = 0 To dl1.Items.Count - 1
                         If parListIndex > -1 Then
                             j = parListIndex
                         End If
-                        If CType(CType(dl1.Items(j), DataListItem).FindControl("DataList2"), DataList) IsNot Nothing Then
-                            dl2 = CType(CType(dl1.Items(j), DataListItem).FindControl("DataList2"), DataList)
+                        If CType(dl1.Items(j).FindControl("DataList2"), DataList) IsNot Nothing Then
+                            dl2 = CType(dl1.Items(j).FindControl("DataList2"), DataList)
                             For x = 1 To parQty
 
                                 objDR = objList2DT.NewRow
@@ -2554,7 +2554,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 objDR.Item("acpPayYear") = intCtrlDefYear
                                 objDR.Item("acpPayNo") = intCtrlPayNo
                                 ' The sub-number is taken from the line's LBdlNo tooltip.
-                                objDR.Item("acvSubNo") = CType(CType(dl1.Items(j), DataListItem).FindControl("LBdlNo"), Label).ToolTip.Split(":")(2)
+                                objDR.Item("acvSubNo") = CType(dl1.Items(j).FindControl("LBdlNo"), Label).ToolTip.Split(":")(2)
                                 objList2DT.Rows.Add(objDR)
                             Next
                         End If
