@@ -227,8 +227,8 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' 若為第一次執行程式，要產生objGrid2DT objList1DT objList2DT
-        If objGrid2DT Is Nothing Then objGrid2DT = ProdDT.GetAllActVisaDT(1, 1, 0, 1, -1, 0, 0, 0, 1, 1, 0, 0, CStr(1), -1, 0, 0,
-                                                                           Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CStr(3), Nothing, Nothing)
+        If objGrid2DT Is Nothing Then objGrid2DT = ProdDT.GetAllActVisaDT(1, 1, 0, 1, -1, 0, 0, 0, 1, 1, 0, 0, "1", -1, 0, 0,
+                                                                           Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "3", Nothing, Nothing)
         If objList1DT Is Nothing Then objList1DT = BasePayDT.GetAllPayVisaDT(1, 1, 0, 1, -1, 1, 1, 0, 0, 0, 0, 0, 0, Nothing, -1, 0, 0,
                                                                              Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "1")
         If objList2DT Is Nothing Then objList2DT = BasePayDT.GetPayVisaGBADT(Nothing, 1, 1, 0, 1, -1, -1, -1, 1, 1)
@@ -252,7 +252,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         ' posted ones.
         If strWorkStatus <> "edit" And strWorkStatus <> "add" Then
             objGrid2DT = ProdDT.GetAllActVisaDT(intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, 0, 0, 0, intCtrlPayYear, intCtrlPayNo, 0, 0, intCtrlAcmWordNum, -1, 0, 0,
-                                                Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CStr(3), Nothing, Nothing)
+                                                Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "3", Nothing, Nothing)
             objList1DT = BasePayDT.GetAllPayVisaDT(intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, intCtrlDefYear, intCtrlPayNo, 0, 0, 0, 0, 0, 0, Nothing, -1, 0, 0,
                                                    Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "1")
             objList2DT = BasePayDT.GetPayVisaGBADT(Nothing, intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, -1, -1, intCtrlDefYear, intCtrlPayNo)
@@ -380,7 +380,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         ' The data is reloaded so a new split starts from stored amounts. Then one pre-filled line
         ' is added for each grid row with a positive amount.
         objGrid2DT = ProdDT.GetAllActVisaDT(intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, 0, 0, 0, intCtrlPayYear, intCtrlPayNo, 0, 0, intCtrlAcmWordNum, -1, 0, 0,
-                                            Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CStr(3), Nothing, Nothing)
+                                            Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "3", Nothing, Nothing)
         objList1DT = BasePayDT.GetAllPayVisaDT(intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, intCtrlDefYear, intCtrlPayNo, 0, 0, 0, 0, 0, 0, Nothing, -1, 0, 0,
                                                Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "1")
 
@@ -397,7 +397,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         ' Loads the stored lines and sub rows. From now on Page_Load rebuilds them from the
         ' screen.
         objGrid2DT = ProdDT.GetAllActVisaDT(intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, 0, 0, 0, intCtrlPayYear, intCtrlPayNo, 0, 0, intCtrlAcmWordNum, -1, 0, 0,
-                                            Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CStr(3), Nothing, Nothing)
+                                            Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "3", Nothing, Nothing)
         objList1DT = BasePayDT.GetAllPayVisaDT(intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, intCtrlDefYear, intCtrlPayNo, 0, 0, 0, 0, 0, 0, Nothing, -1, 0, 0,
                                                Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "1")
         objList2DT = BasePayDT.GetPayVisaGBADT(Nothing, intCtrlDefYear, intCtrlAcmNoPrv, 0, intCtrlAcmNo1, -1, -1, -1, intCtrlDefYear, intCtrlPayNo)
@@ -1234,7 +1234,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     End If
                                 End If
                                 tmpDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intPlnComYear2, strBgtDepNo, strPlnCode & "%", strNowDateStart,
-                                                                              Nothing, ":", False, CStr(1), Nothing, Nothing, False, True)
+                                                                              Nothing, ":", False, "1", Nothing, Nothing, False, True)
 
                                 intPlnComYear2 = 0
                                 strPlnCode = ""
@@ -1251,7 +1251,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                                 tmp3DT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ",
                                                                                      intPlnComYear2, strBgtDepNo, Nothing, strPlnCode & "%", strNowDateStart,
-                                                                                     Nothing, ":", False, CStr(1), Nothing, Nothing, True)
+                                                                                     Nothing, ":", False, "1", Nothing, Nothing, True)
                             End If
 
                             ' A line that already has an exchange number (acvExchNo) or transfer
@@ -2319,7 +2319,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                         ddl2 = CType(dl2.Items(j).FindControl("DDLdl2Plan"), DropDownList)
                                         If ddl2 IsNot Nothing Then
                                             If bolTmp1 Then
-                                                tmpDT = BasicDataDT.GetPlanDT("", intCtrlDefYear, Nothing, Nothing, CStr(1), Nothing, ":", False, Nothing, Nothing, Nothing, "codPlanCode")
+                                                tmpDT = BasicDataDT.GetPlanDT("", intCtrlDefYear, Nothing, Nothing, "1", Nothing, ":", False, Nothing, Nothing, Nothing, "codPlanCode")
                                                 ToolsFun.WebDDListFun.SetItems(ddl2, tmpDT, "同上述報支計畫")
                                                 ddl2.SelectedIndex = ToolsFun.WebDDListFun.FindIdx(ddl2.Items, objList2DT.DefaultView(j)("acvOutlayYear") & ":" & objList2DT.DefaultView(j)("acvPlanCode") & "")
 
