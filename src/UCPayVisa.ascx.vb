@@ -766,11 +766,6 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         Dim strToolTip() As String
         Dim strCtrlName() As String
 
-        Dim dbTmp1 As Double = 0
-        Dim dbTmp2 As Double = 0
-        Dim dbTmp3 As Double = 0
-
-
         ' Rebuilds objGrid2DT from the grid controls: codes come back from tooltips and names from
         ' text.
         objGrid2DT.Clear()
@@ -1019,7 +1014,6 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         Dim acvNo2 As Integer
         Dim bolTmp1 As Boolean = False
         Dim strTmp1 As String = ""
-        Dim intTmp1 As Integer = 0
 
         With DataGrid2
 
@@ -1382,7 +1376,6 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                             If dg2ddl1 IsNot Nothing Then
                                 dg2ddl1.Enabled = bolTmp1
                                 If bolTmp1 Then
-                                    Dim intPlanComYear As Integer = 0
                                     Dim strPlanCode As String = ""
                                     ToolsFun.WebDDListFun.SetItems(dg2ddl1, tmpDT)
                                     ' A line with no plan of its own takes the grid row's plan,
@@ -1704,13 +1697,6 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         Dim lbl1 As Label
         Dim dl1 As DataList
         Dim strCtrlName() As String = Nothing
-        Dim acmYear As Integer      '請示單號
-        Dim acmNo As Integer        '流水編號
-        Dim acvNo As Integer
-        Dim acmNo1 As Integer
-        Dim acvNo1 As Integer
-        Dim acmNo2 As Integer
-        Dim acvNo2 As Integer
 
         With DataGrid2
 
@@ -1718,13 +1704,6 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 lbl1 = CType(.Items(i).FindControl("LBdgAcvNo"), Label)
                 If lbl1 IsNot Nothing Then
                     strCtrlName = lbl1.ToolTip.Split(":")
-                    acmYear = strCtrlName(0)
-                    acmNo = strCtrlName(1)
-                    acvNo = strCtrlName(2)
-                    acmNo1 = strCtrlName(3)
-                    acvNo1 = strCtrlName(4)
-                    acmNo2 = strCtrlName(5)
-                    acvNo2 = strCtrlName(6)
                 End If
 
                 dl1 = CType(.Items(i).FindControl("DataList1"), DataList)
@@ -2519,7 +2498,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         Dim objDR As DataRow
         Dim dg2lb3 As Label
         Dim strCtrlName() As String
-        Dim dl1, dl2 As DataList
+        Dim dl1 As DataList
         Dim i, j, x As Integer
 
         With DataGrid2
@@ -2538,7 +2517,6 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                             j = parListIndex
                         End If
                         If CType(dl1.Items(j).FindControl("DataList2"), DataList) IsNot Nothing Then
-                            dl2 = CType(dl1.Items(j).FindControl("DataList2"), DataList)
                             For x = 1 To parQty
 
                                 objDR = objList2DT.NewRow
@@ -2596,15 +2574,12 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
         ' For each grid row, the line amounts plus the adjustment must not exceed the row amount,
         ' and the adjustment must not be negative. All messages are gathered, one per line, with
         ' rows counted from 1. The result is "OK" only when none was found.
-        Dim strReturn, strCloseMemo, strCloseDate As String
+        Dim strReturn As String
         Dim dl1 As DataList
         Dim dbTmp2, dbTmp4 As Double
         Dim tmpK, i As Integer
-        Dim objCkDT As New SortedList
 
         strReturn = ""
-        strCloseMemo = ""
-        strCloseDate = ""
 
         With DataGrid2
 
@@ -2735,8 +2710,6 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
         Try
 
-            Dim bolAcvTmp1 As Boolean = False    '每屆付款金額 是否有值
-            Dim bolAcvTmp2 As Boolean = False    '每屆付款備註 是否有值
             Dim i As Integer
 
             With objList1DT
