@@ -523,7 +523,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
         ' Inspector code table. The First() calls below throw when no laCode equals the stored
         ' value, including the "0" used for an empty one.
-        Dim tab5DT As DataTable = DB.BasicData.DAT.DAL.CodLocalAuditName.GetSelectDTForDDL()
+        Dim tmpInspectDT As DataTable = DB.BasicData.DAT.DAL.CodLocalAuditName.GetSelectDTForDDL()
 
         With DataGrid2
 
@@ -712,7 +712,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                         Dim inspect = objGrid2DT.Rows(i).Item("inspect")
                         Dim dg2tb2 As HiddenField = CType(.Items(i).FindControl("TBdgInspect"), HiddenField)
                         dg2tb2.Value = IIf(IsDBNull(inspect) OrElse inspect Is Nothing, "0", inspect.ToString)
-                        dg2tb1.Text = (From dr As DataRow In tab5DT Where dr("laCode").ToString.Equals(dg2tb2.Value)).First()("laName").ToString()
+                        dg2tb1.Text = (From dr As DataRow In tmpInspectDT Where dr("laCode").ToString.Equals(dg2tb2.Value)).First()("laName").ToString()
                         dg2tb1.Enabled = False
                     End If
 
@@ -1157,11 +1157,11 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                 bolTmp1 = True
             End If
 
-            Dim tmpDT, tmp3DT, tmpCostDT As DataTable
-            Dim tab5DT As DataTable = Nothing
+            Dim tmpPlanDT, tmpOutlayDT, tmpCostDT As DataTable
+            Dim tmpInspectDT As DataTable = Nothing
 
             If .Items.Count > 0 Then
-                tab5DT = DB.BasicData.DAT.DAL.CodLocalAuditName.GetSelectDTForDDL()
+                tmpInspectDT = DB.BasicData.DAT.DAL.CodLocalAuditName.GetSelectDTForDDL()
                 tmpCostDT = BasicDataDT.GetCostKindDT()
             End If
 
@@ -1215,7 +1215,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                                 ' Plan and outlay lists are looked up only while editing is open.
                                 ' When bolTmp1 is False the drop-downs get one fixed item instead,
-                                ' so tmpDT and tmp3DT are not read.
+                                ' so tmpPlanDT and tmpOutlayDT are not read.
                                 Dim intPlnComYear2 As Integer = 0
                                 Dim strPlnCode As String = ""
                                 If CType(DataGrid2.Items(j).FindControl("TBdgPlanName"), TextBox) IsNot Nothing Then
@@ -1227,7 +1227,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                         End If
                                     End If
                                 End If
-                                tmpDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intPlnComYear2, strBgtDepNo, strPlnCode & "%", strNowDateStart,
+                                tmpPlanDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intPlnComYear2, strBgtDepNo, strPlnCode & "%", strNowDateStart,
                                                                               Nothing, ":", False, "1", Nothing, Nothing, False, True)
 
                                 intPlnComYear2 = 0
@@ -1243,7 +1243,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     End If
                                 End If
 
-                                tmp3DT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ",
+                                tmpOutlayDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ",
                                                                                      intPlnComYear2, strBgtDepNo, Nothing, strPlnCode & "%", strNowDateStart,
                                                                                      Nothing, ":", False, "1", Nothing, Nothing, True)
                             End If
@@ -1377,7 +1377,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                 dg2ddl1.Enabled = bolTmp1
                                 If bolTmp1 Then
                                     Dim strPlanCode As String = ""
-                                    ToolsFun.WebDDListFun.SetItems(dg2ddl1, tmpDT)
+                                    ToolsFun.WebDDListFun.SetItems(dg2ddl1, tmpPlanDT)
                                     ' A line with no plan of its own takes the grid row's plan,
                                     ' kept as "outlayYear:planCode" in the TBdgPlanName tooltip.
                                     If objList1DT.DefaultView(i)("acvPlanCode") & "" = "" Then
@@ -1428,7 +1428,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     ' If the grid row has no outlay code, the list is left empty,
                                     ' and SaveList1Data then stores no outlay for the line.
                                     If strOutlayCode <> "" Then
-                                        ToolsFun.WebDDListFun.SetItems(dg2ddl1, tmp3DT)
+                                        ToolsFun.WebDDListFun.SetItems(dg2ddl1, tmpOutlayDT)
                                         If objList1DT.DefaultView(i)("acvOutlayCode") & "" <> "" Then
                                             strOutlayCodeN = objList1DT.DefaultView(i)("acvOutlayYear") & ":" & objList1DT.DefaultView(i)("acvOutlayCode") & ""
                                         Else
@@ -1464,7 +1464,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
 
                                 If bolTmp1 Then
 
-                                    ToolsFun.WebDDListFun.SetItems(ddl1, tab5DT)
+                                    ToolsFun.WebDDListFun.SetItems(ddl1, tmpInspectDT)
                                     If inspect Is Nothing OrElse IsDBNull(inspect) Then
                                         ddl1.SelectedIndex = 0
                                     Else
@@ -1475,7 +1475,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                     objListItem = New ListItem
                                     objListItem.Value = IIf(inspect Is Nothing OrElse IsDBNull(inspect), "0", inspect.ToString)
 
-                                    objListItem.Text = (From dr As DataRow In tab5DT Where dr("laCode") = objListItem.Value).First()("laName").ToString()
+                                    objListItem.Text = (From dr As DataRow In tmpInspectDT Where dr("laCode") = objListItem.Value).First()("laName").ToString()
                                     ddl1.Items.Add(objListItem)
                                 End If
                             End If
@@ -2220,7 +2220,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
             Dim strCtrlName() As String
             Dim strCtrlNm() As String
             Dim tmpDT As DataTable
-            Dim strOutlayCode As String = (intCtrlDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
+            Dim strNowDate As String = (intCtrlDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
 
             Dim dl1 As DataList
             Dim dl2 As DataList
@@ -2338,7 +2338,7 @@ Partial Public Class UCPayVisa : Inherits System.Web.UI.UserControl
                                             If bolTmp1 Then
 
                                                 tmpDT = DB.LSBAct.DAT.BasicData.GetOutlayDT(" Select DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ",
-                                                                                            intCtrlDefYear, strOutlayCode, strOutlayCode1, intOutlayComYear, Nothing, Nothing, 0, ":", True, Nothing, Nothing)
+                                                                                            intCtrlDefYear, strNowDate, strOutlayCode1, intOutlayComYear, Nothing, Nothing, 0, ":", True, Nothing, Nothing)
                                                 ToolsFun.WebDDListFun.SetItems(ddl2, tmpDT, "同上述報支用途別", Nothing, False, False)
                                                 ddl2 = CType(dl2.Items(j).FindControl("DDLdl2Oul"), DropDownList)
 
